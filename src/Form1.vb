@@ -401,9 +401,9 @@ Public Class Form1
 
                 If ret = 0 Then
                     ' Only drivers whose Name value starts with DSK are kept as raw disks, and the
-                    ' value is stored unchanged as the device name.
+                    ' value, without the buffer's trailing NULs, is stored as the device name.
                     If Mid(rvn, 1, 3) = "DSK" Then
-                        Stores(StoreCount) = rvn
+                        Stores(StoreCount) = rvn.TrimEnd(Chr(0))
                         StoreCount += 1
                     End If
 
