@@ -667,7 +667,7 @@ Public Class Form1
         ' area before &H800 on a 512-byte-sector disk is 512 * &H800 = &H100000 bytes read from
         ' sector 0.
         If RadioButton1.Checked Then
-            MBRlen = BytesPerSector(dsk) * SI_TotalSectors(dsk)
+            MBRlen = BytesPerSector(dsk) * rdsectst
             MBRstartsector = 0
         End If
         If RadioButton2.Checked Then
@@ -737,9 +737,9 @@ Public Class Form1
             Me.Dispose()
             Exit Sub
         End If
-        ' obuff is re-created with mlen + 1 bytes, replacing the MBR sector buffer; after this
-        ' point ReadPart no longer sees sector 0.
-        ReDim obuff(0 To mlen)
+        ' obuff is re-created with mlen + 1 bytes, but never less than one sector and a byte,
+        ' replacing the MBR sector buffer; after this point ReadPart no longer sees sector 0.
+        ReDim obuff(0 To Math.Max(mlen, BytesPerSector(dsk)))
         Dim objHandle As GCHandle = GCHandle.Alloc(obuff, GCHandleType.Pinned)
         pOBuff = objHandle.AddrOfPinnedObject()
         objHandle.Free()
