@@ -32,14 +32,17 @@ Friend Class Harness
     End Sub
 
     ''' <summary>
-    ''' Opens Form1 (Form1_Load runs), then runs body on the same thread; each dialog that opens is
-    ''' answered with the next of answers by the button of that name ("Save" saves into Folder),
-    ''' after onDialog is called with that answer.
+    ''' Removes earlier dumps, opens Form1 (Form1_Load runs), then runs body on the same thread;
+    ''' each dialog that opens is answered with the next of answers by the button of that name
+    ''' ("Save" saves into Folder), after onDialog is called with that answer.
     ''' </summary>
     Public Shared Function Run(answers As String(), body As Action(Of Form1), Optional onDialog As Action(Of String) = Nothing) As Harness
         Dim h As New Harness(answers, onDialog)
         Dim failure As Exception = Nothing
         Directory.CreateDirectory(Folder)
+        For Each dump In Directory.GetFiles(Folder, "*.bin")
+            File.Delete(dump)
+        Next
         Environment.CurrentDirectory = Folder
         Dim ui As New Threading.Thread(
             Sub()

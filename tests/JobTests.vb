@@ -5,9 +5,6 @@ Public Class JobTests
 
     Public Sub New()
         image = Harness.MakeImage("a.img", 8192, &HB, 2048, 4096, &H83, 6144, 2048)
-        For Each old In Directory.GetFiles(Harness.Folder, "*.bin")
-            File.Delete(old)
-        Next
         Harness.MakeImage("b.img", 4096, &HB, 1024, 3072)
         Harness.Disks("a.img,2,FLASHDRV", "b.img,2,SDMMC")
     End Sub

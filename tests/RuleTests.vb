@@ -10,14 +10,9 @@ Public Class RuleTests
     Private Const RLIMIT_FSIZE As Integer = 1
     Private Const RLIMIT_AS As Integer = 9
 
-    Private ReadOnly image As Byte()
-
     Public Sub New()
         ' The MBR ends at sector &H2000, the image at &H2800.
-        image = Harness.MakeImage("c.img", 10240, &HB, 2048, 6144)
-        For Each old In Directory.GetFiles(Harness.Folder, "*.bin")
-            File.Delete(old)
-        Next
+        Harness.MakeImage("c.img", 10240, &HB, 2048, 6144)
         Harness.Disks("c.img")
     End Sub
 
@@ -47,7 +42,6 @@ Public Class RuleTests
             Dim run = Harness.Run({choice, "Save", "OK"}, Sub(f) f.Button1.PerformClick())
             Assert.StartsWith("Size from IOCTL: 0x2800 sectors" & vbCrLf & "Size from MBR:    0x1F7F sectors", run.Messages(0))
             Assert.Equal(Harness.Sectors(odd, 0, If(choice = "Yes", 8063, 10240)), Harness.Output("Dump.bin"))
-            File.Delete(Path.Combine(Harness.Folder, "Dump.bin"))
         Next
     End Sub
 
