@@ -62,7 +62,7 @@ typedef struct { void *sb_buf; int sb_len; } SG_BUF;
 typedef struct { int sr_start, sr_num_sec, sr_num_sg, sr_status; void *sr_callback; SG_BUF sr_sglist[1]; } SG_REQ;
 typedef struct { int dwLength, dwMemoryLoad, dwTotalPhys, dwAvailPhys, dwTotalPageFile, dwAvailPageFile, dwTotalVirtual, dwAvailVirtual; } MEMORYSTATUS;
 
-static struct { int used, fd, disk; } handles[MAX_HANDLES];
+static struct { int used, fd, is_disk; disk_t disk; } handles[MAX_HANDLES];
 static int finds[MAX_HANDLES]; /* next disk of each store search, 0 when free */
 
 /* Reads the setting anew on each call, so the disks follow it. */
@@ -120,14 +120,16 @@ static int slot_of(intptr_t h)
     return i >= 0 && i < MAX_HANDLES && handles[i].used ? (int)i : -1;
 }
 
-static intptr_t new_handle(int fd, int disk)
+/* A disk's handle keeps the entry it was opened from. */
+static intptr_t new_handle(int fd, const disk_t *disk)
 {
     int i;
     for (i = 0; i < MAX_HANDLES; i++)
         if (!handles[i].used) {
             handles[i].used = 1;
             handles[i].fd = fd;
-            handles[i].disk = disk;
+            handles[i].is_disk = disk != NULL;
+            if (disk) handles[i].disk = *disk;
             return HANDLE_BASE + i;
         }
     close(fd);
@@ -263,22 +265,21 @@ intptr_t CreateFileW(const char *name, int access, int share, void *security, in
     (void)share; (void)security; (void)flags; (void)tmpl;
     if (disk >= 0) {
         fd = open(disks[disk].path, O_RDONLY);
-        return fd < 0 ? INVALID_HANDLE : new_handle(fd, disk);
+        return fd < 0 ? INVALID_HANDLE : new_handle(fd, &disks[disk]);
     }
     if (disposition < 1 || disposition > 5) return INVALID_HANDLE;
     mode = rights == 0xC0000000u ? O_RDWR : rights == 0x40000000u ? O_WRONLY : O_RDONLY;
     fd = open(name, mode | dispositions[disposition], 0666);
-    return fd < 0 ? INVALID_HANDLE : new_handle(fd, -1);
+    return fd < 0 ? INVALID_HANDLE : new_handle(fd, NULL);
 }
 
 int DeviceIoControl(intptr_t h, int code, void *in, int inSize, void *out, int outSize, int *returned, void *overlapped)
 {
-    disk_t disks[MAX_DISKS];
-    int slot = slot_of(h), count = load_disks(disks);
+    int slot = slot_of(h);
     const disk_t *disk;
     (void)overlapped;
-    if (slot < 0 || handles[slot].disk < 0 || handles[slot].disk >= count) return 0;
-    disk = &disks[handles[slot].disk];
+    if (slot < 0 || !handles[slot].is_disk) return 0;
+    disk = &handles[slot].disk;
     if (code == IOCTL_DISK_GETINFO && out && outSize >= (int)sizeof(DISK_INFO)) {
         DISK_INFO *di = out;
         di->di_total_sectors = (int)disk_sectors(disk);
@@ -325,7 +326,7 @@ int WriteFile(intptr_t h, const void *buffer, int size, int *written, void *over
     int slot = slot_of(h), done = 0;
     (void)overlapped;
     *written = 0;
-    if (slot < 0 || handles[slot].disk >= 0) return 0;
+    if (slot < 0 || handles[slot].is_disk) return 0;
     while (done < size) {
         ssize_t n = write(handles[slot].fd, (const char *)buffer + done, (size_t)(size - done));
         if (n <= 0) break;
