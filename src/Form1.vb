@@ -337,7 +337,7 @@ Public Class Form1
         ' The presence of this file selects the store-manager path in the Else branch; otherwise
         ' the active driver keys are scanned in the registry.
         If Not System.IO.File.Exists("\windows\k.coredll.dll") Then
-            If RegOpenKeyEx(HKEY_LOCAL_MACHINE, "Drivers\\Active", 0, Nothing, hKey) <> 0 Then
+            If RegOpenKeyEx(HKEY_LOCAL_MACHINE, "Drivers\Active", 0, Nothing, hKey) <> 0 Then
                 y = MessageBeep(&H30)
                 MsgBox("Cannot open" & vbCrLf & "HKLM\Drivers\Active")
                 Me.Close()

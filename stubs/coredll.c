@@ -141,21 +141,15 @@ static intptr_t new_handle(int fd, const disk_t *disk)
 int RegOpenKeyExW(unsigned hKey, const char *subKey, int reserved, int sam, int *result)
 {
     disk_t disks[MAX_DISKS];
-    char path[256];
-    int i, j = 0;
     (void)reserved; (void)sam;
-    /* Empty parts of the path, as in "Drivers\\Active", are skipped. */
-    for (i = 0; subKey[i] && j < 255; i++)
-        if (subKey[i] != '\\' || (j > 0 && path[j - 1] != '\\')) path[j++] = subKey[i];
-    path[j] = 0;
-    if (hKey == HKLM && strcasecmp(path, "Drivers\\Active") == 0) {
+    if (hKey == HKLM && strcasecmp(subKey, "Drivers\\Active") == 0) {
         *result = HKEY_ACTIVE;
         return ERROR_SUCCESS;
     }
     if (hKey == HKEY_ACTIVE) {
         char *end;
-        long n = strtol(path, &end, 10);
-        if (end != path && *end == 0 && n >= 1 && n <= load_disks(disks)) {
+        long n = strtol(subKey, &end, 10);
+        if (end != subKey && *end == 0 && n >= 1 && n <= load_disks(disks)) {
             *result = HKEY_DISK + (int)n - 1;
             return ERROR_SUCCESS;
         }
