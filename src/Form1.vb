@@ -408,10 +408,10 @@ Public Class Form1
                     End If
 
                 End If
+                y = RegCloseKey(aKey)
 
             Next
 
-            y = RegCloseKey(aKey)
             y = RegCloseKey(hKey)
         Else        ' CE 6.0
             CE6 = True
