@@ -471,8 +471,8 @@ Public Class Form1
         Next
 
         ListBox1.BeginUpdate()
-        ' Only stores whose device type is 2 are shown; the selection handlers use
-        ' ListBox1.SelectedIndex directly as the index into the per-disk arrays.
+        ' Only stores whose device type is 2 are shown; the selection handlers find the picked
+        ' name in Stores to get its index into the per-disk arrays.
         For i = 0 To StoreCount - 1
             If DeviceType(i) = 2 Then
                 ListBox1.Items.Add(Stores(i))
@@ -543,7 +543,7 @@ Public Class Form1
 
         ' Selecting index 0 fires ListBox1_SelectedIndexChanged, which enables the dump controls
         ' and fills Label3.
-        If StoreCount <> 0 Then ListBox1.SelectedIndex = 0
+        If ListBox1.Items.Count <> 0 Then ListBox1.SelectedIndex = 0
 
     End Sub
 
@@ -608,7 +608,7 @@ Public Class Form1
         Dim ez As IntPtr
         Dim rSize As Integer
         Dim pIBuff As IntPtr
-        Dim dsk As Integer = ListBox1.SelectedIndex
+        Dim dsk As Integer = Array.IndexOf(Stores, ListBox1.SelectedItem)
         Dim part As Integer = ListBox2.SelectedIndex
 
         If RadioButton1.Checked = True Then
@@ -814,7 +814,7 @@ Public Class Form1
     ''' profile, sector size and total sectors in hex, so 512 bytes per sector appears as 0x200.
     ''' </summary>
     Private Sub ListBox1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListBox1.SelectedIndexChanged
-        Dim dsk As Integer = ListBox1.SelectedIndex
+        Dim dsk As Integer = Array.IndexOf(Stores, ListBox1.SelectedItem)
         RadioButton1.Enabled = True
         RadioButton2.Enabled = True
         RadioButton3.Enabled = True
@@ -830,7 +830,7 @@ Public Class Form1
     ''' here, and Coredll checks it before a partition dump.
     ''' </summary>
     Private Sub ListBox2_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListBox2.SelectedIndexChanged
-        Dim dsk As Integer = ListBox1.SelectedIndex
+        Dim dsk As Integer = Array.IndexOf(Stores, ListBox1.SelectedItem)
         Dim part As Integer = ListBox2.SelectedIndex
         PartSel = True
         Label3.Text = ListBox1.SelectedItem.ToString & " (" & StoreProfile(dsk) & ")  0x" & Hex(Val(BytesPerSector(dsk))) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(Val(SI_TotalSectors(dsk))) & vbCrLf & ListBox2.SelectedItem.ToString & vbCrLf & "Starting sect: 0x" & Hex(Val(ssect(dsk, part))) & vbCrLf & "Partition Size:0x" & Hex(Val(nsect(dsk, part))) & " sectors"
@@ -848,8 +848,8 @@ Public Class Form1
             ListBox2.Enabled = False
             ListBox2.Visible = False
             If DiskSel Then
-                dsk = ListBox1.SelectedIndex
-                Label3.Text = ListBox1.SelectedItem.ToString & " (" & SDI.szProfile & ")  0x" & Hex(Val(BytesPerSector(dsk))) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(Val(SI_TotalSectors(dsk))) & vbCrLf
+                dsk = Array.IndexOf(Stores, ListBox1.SelectedItem)
+                Label3.Text = ListBox1.SelectedItem.ToString & " (" & StoreProfile(dsk) & ")  0x" & Hex(Val(BytesPerSector(dsk))) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(Val(SI_TotalSectors(dsk))) & vbCrLf
             End If
 
         End If
@@ -867,7 +867,7 @@ Public Class Form1
             Label2.Visible = True
             Label2.Enabled = True
             ListBox2.Enabled = True
-            dsk = ListBox1.SelectedIndex
+            dsk = Array.IndexOf(Stores, ListBox1.SelectedItem)
             ListBox2.BeginUpdate()
             For i = 0 To numparts(dsk) - 1
                 ListBox2.Items.Add(PartName(dsk, i))
@@ -894,7 +894,7 @@ Public Class Form1
             ListBox2.Enabled = False
             ListBox2.Visible = False
         End If
-        dsk = ListBox1.SelectedIndex
+        dsk = Array.IndexOf(Stores, ListBox1.SelectedItem)
         Label3.Text = Stores(dsk) & " (" & StoreProfile(dsk) & ")  0x" & Hex(Val(BytesPerSector(dsk))) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(Val(SI_TotalSectors(dsk))) & vbCrLf & vbCrLf & "Hidden sectors: 0x" & Hex(Val(ssect(dsk, 0)))
     End Sub
 

@@ -48,6 +48,9 @@ Friend Class Harness
             Sub()
                 Dim timer As New Timer With {.Interval = 200}
                 AddHandler timer.Tick, AddressOf h.Answer
+                ' An exception that a form's event raises fails the run, as it would end the program.
+                Dim onError As Threading.ThreadExceptionEventHandler = Sub(sender, e) failure = e.Exception
+                AddHandler Application.ThreadException, onError
                 timer.Start()
                 Dim form As New Form1()
                 Try
@@ -58,6 +61,7 @@ Friend Class Harness
                     failure = ex
                 End Try
                 timer.Stop()
+                RemoveHandler Application.ThreadException, onError
                 If Not form.IsDisposed Then form.Close()
             End Sub)
         ui.SetApartmentState(Threading.ApartmentState.STA)

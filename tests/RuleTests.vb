@@ -29,8 +29,14 @@ Public Class RuleTests
     <Fact>
     Public Sub DisksOfAnotherDeviceTypeAreNotListed()
         Harness.MakeImage("d.img", 4096, &HB, 100, 100)
-        Harness.Disks("c.img,3", "d.img")
-        Harness.Run({}, Sub(f) Assert.Equal({"DSK2:"}, f.ListBox1.Items.Cast(Of String)()))
+        ' DSK2: comes first in the registry's order, so the listed DSK1: is the second store.
+        Harness.Disks("d.img", "c.img,3")
+        Harness.Run({}, Sub(f)
+                            Assert.Equal({"DSK1:"}, f.ListBox1.Items.Cast(Of String)())
+                            Assert.StartsWith("DSK1: (d.img)   0x200 Bytes/Sector" & vbCrLf & "Total Sectors: 0x1000", f.Label3.Text)
+                        End Sub)
+        Harness.Disks("c.img,3")
+        Harness.Run({}, Sub(f) Assert.Empty(f.ListBox1.Items))
     End Sub
 
     <Fact>
