@@ -497,7 +497,6 @@ Public Class Form1
                 ReDim obuff(0 To BytesPerSector(i))
                 Dim objHandle As GCHandle = GCHandle.Alloc(obuff, GCHandleType.Pinned)
                 pOBuff = objHandle.AddrOfPinnedObject()
-                objHandle.Free()
 
                 sg.sr_sglist.sb_buf = pOBuff
                 sg.sr_sglist.sb_len = BytesPerSector(i)
@@ -514,10 +513,13 @@ Public Class Form1
                     MsgBox("Cannot read MBR")
                     y1 = CloseHandle(ap)
                     Marshal.FreeHGlobal(pIBuff)
+                    objHandle.Free()
                     Me.Close()
+                    Exit Sub
                 End If
                 y1 = CloseHandle(ap)
                 Marshal.FreeHGlobal(pIBuff)
+                objHandle.Free()
                 '
                 ' read the partitions
                 '
@@ -742,7 +744,6 @@ Public Class Form1
         ReDim obuff(0 To Math.Max(mlen, BytesPerSector(dsk)))
         Dim objHandle As GCHandle = GCHandle.Alloc(obuff, GCHandleType.Pinned)
         pOBuff = objHandle.AddrOfPinnedObject()
-        objHandle.Free()
 
         ' wSize is the number of sectors per read. Assigning the quotient to an Integer rounds it,
         ' so the extra byte drops out: 1048577 / 512 rounds to 2048, and mylen becomes 1048576.
@@ -785,6 +786,7 @@ Public Class Form1
                 ProgressBar1.Value = pCounter
             Next
             Marshal.FreeHGlobal(pIBuff)
+            objHandle.Free()
             y1 = CloseHandle(ez)
             y1 = CloseHandle(ap)
 

@@ -40,6 +40,14 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub AnUnreadableMbrClosesTheForm()
+        File.WriteAllBytes(Path.Combine(Harness.Folder, "empty.img"), {})
+        Harness.Disks("empty.img")
+        Dim run = Harness.Run({"OK"}, Sub(f) Assert.True(f.IsDisposed))
+        Assert.Equal({"Cannot read MBR"}, run.Messages)
+    End Sub
+
+    <Fact>
     Public Sub TheUserPicksTheMbrOrTheIoctlSizeWhenTheyDiffer()
         ' An MBR end that is no whole number of 4 KB chunks: the dump is read a sector at a time.
         Dim odd = Harness.MakeImage("e.img", 10240, &HB, 63, 8000)
