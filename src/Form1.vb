@@ -617,7 +617,7 @@ Public Class Form1
             ' The MBR size is the end of the last filled slot, start plus count: a last partition
             ' at &H800 with &H3F800 sectors gives &H40000. When this differs from the IOCTL total
             ' the user chooses, and a Yes answer (result 6) picks the MBR value.
-            MBR_Sectors = ssect(dsk, numparts(dsk) - 1) + nsect(dsk, numparts(dsk) - 1)
+            If numparts(dsk) > 0 Then MBR_Sectors = ssect(dsk, numparts(dsk) - 1) + nsect(dsk, numparts(dsk) - 1) Else MBR_Sectors = SI_TotalSectors(dsk)
             IOCTL_Sectors = SI_TotalSectors(dsk)
 
             If IOCTL_Sectors <> MBR_Sectors Then
@@ -669,15 +669,15 @@ Public Class Form1
         ' area before &H800 on a 512-byte-sector disk is 512 * &H800 = &H100000 bytes read from
         ' sector 0.
         If RadioButton1.Checked Then
-            MBRlen = BytesPerSector(dsk) * rdsectst
+            MBRlen = CLng(BytesPerSector(dsk)) * rdsectst
             MBRstartsector = 0
         End If
         If RadioButton2.Checked Then
-            MBRlen = BytesPerSector(dsk) * nsect(dsk, part)
+            MBRlen = CLng(BytesPerSector(dsk)) * nsect(dsk, part)
             MBRstartsector = ssect(dsk, part)
         End If
         If RadioButton3.Checked Then
-            MBRlen = BytesPerSector(dsk) * ssect(dsk, 0)
+            MBRlen = CLng(BytesPerSector(dsk)) * ssect(dsk, 0)
             MBRstartsector = 0
         End If
 
@@ -777,12 +777,14 @@ Public Class Form1
             ' Each pass reads wSize sectors starting at pCounter + MBRstartsector and writes all
             ' mylen bytes, so the file grows by one full chunk per pass: &H40000 sectors in chunks
             ' of 2048 take 128 passes. pCounter never exceeds rdsectst - 1, so the progress value
-            ' stays within the bar's range.
+            ' stays within the bar's range. A failed read or short write ends the dump in the Catch.
             For pCounter = 0 To (rdsectst - 1) Step wSize
                 sg.sr_start = pCounter + MBRstartsector
                 Marshal.StructureToPtr(sg, pIBuff, False)
                 y1 = DeviceIoControl(ez, DISK_IOCTL_READ, pIBuff, rSize, IntPtr.Zero, 0, result, IntPtr.Zero)
+                If Not y1 Then Throw New IO.IOException("DISK_IOCTL_READ failed")
                 y1 = WriteFile(ap, pOBuff, mylen, result, IntPtr.Zero)
+                If Not y1 Or result <> mylen Then Throw New IO.IOException("WriteFile failed")
                 ProgressBar1.Value = pCounter
             Next
             Marshal.FreeHGlobal(pIBuff)

@@ -57,6 +57,24 @@ Public Class RuleTests
             Assert.StartsWith("Size from IOCTL: 0x2800 sectors" & vbCrLf & "Size from MBR:    0x1F7F sectors", run.Messages(0))
             Assert.Equal(Harness.Sectors(odd, 0, If(choice = "Yes", 8063, 10240)), Harness.Output("Dump.bin"))
         Next
+        ' Without partitions there is no MBR size, and the IOCTL size is taken unasked.
+        Dim blank = Harness.MakeImage("f.img", 4096)
+        Harness.Disks("f.img")
+        Assert.Equal({"Done"}, Harness.Run({"Save", "OK"}, Sub(f) f.Button1.PerformClick()).Messages)
+        Assert.Equal(blank, Harness.Output("Dump.bin"))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedReadEndsTheDumpWithAnError()
+        ' The MBR ends at sector &H1800, past the image's end at &H1000.
+        Harness.MakeImage("f.img", 4096, &HB, 2048, 4096)
+        Harness.Disks("f.img")
+        Dim run = Harness.Run({"Yes", "Save", "OK"}, Sub(f)
+                                                         f.Button1.PerformClick()
+                                                         Assert.True(f.IsDisposed)
+                                                     End Sub)
+        Assert.StartsWith("Error System.IO.IOException: DISK_IOCTL_READ failed", run.Messages(1))
+        Assert.Equal(2, run.Messages.Count)
     End Sub
 
     <Fact>
@@ -72,7 +90,10 @@ Public Class RuleTests
 
     <Fact>
     Public Sub ADumpIsRefusedWhenSpaceOrMemoryIsShort()
+        ' A hidden area of 2 GB, a byte count past the Integer range.
+        Harness.MakeImage("g.img", 1, &HB, &H400000, 1)
         For Each resource In {RLIMIT_FSIZE, RLIMIT_AS}
+            Harness.Disks(If(resource = RLIMIT_FSIZE, "g.img", "c.img"))
             Dim saved As RLimit
             getrlimit(resource, saved)
             ' The limit is lowered while the save dialog closes and restored at the message box.
