@@ -304,8 +304,8 @@ Public Class Form1
     Dim di As DISK_INFO
     Dim CE6 As Boolean = False
     ''' <summary>
-    ''' Set once a disk or partition has been picked and never cleared; Coredll refuses a partition
-    ''' dump until PartSel is true.
+    ''' Set once a disk or partition has been picked; PartSel is cleared when partition mode refills
+    ''' the list, and Coredll refuses a partition dump until PartSel is true.
     ''' </summary>
     Dim DiskSel As Boolean = False
     Dim PartSel As Boolean = False
@@ -860,8 +860,8 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Partition mode fills ListBox2 with the names of the selected disk's filled slots and shows
-    ''' the list; the partition details are redrawn only if a partition was already picked.
+    ''' Partition mode refills ListBox2 with the names of the selected disk's filled slots and shows
+    ''' the list, so a partition is picked anew each time.
     ''' </summary>
     Private Sub RadioButton2_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RadioButton2.CheckedChanged
         Dim dsk As Integer
@@ -873,6 +873,8 @@ Public Class Form1
             ListBox2.Enabled = True
             dsk = Array.IndexOf(Stores, ListBox1.SelectedItem)
             ListBox2.BeginUpdate()
+            ListBox2.Items.Clear()
+            PartSel = False
             For i = 0 To numparts(dsk) - 1
                 ListBox2.Items.Add(PartName(dsk, i))
             Next

@@ -45,6 +45,11 @@ Public Class JobTests
                             Assert.Equal({"Part00", "Part01"}, f.ListBox2.Items.Cast(Of String)())
                             f.ListBox2.SelectedIndex = 1
                             Assert.EndsWith("Part01" & vbCrLf & "Starting sect: 0x1800" & vbCrLf & "Partition Size:0x800 sectors", f.Label3.Text)
+                            ' Partition mode again, on the other disk: the list is that disk's alone.
+                            f.RadioButton3.Checked = True
+                            f.ListBox1.SelectedIndex = 0
+                            f.RadioButton2.Checked = True
+                            Assert.Equal({"Part00"}, f.ListBox2.Items.Cast(Of String)())
                         End Sub)
     End Sub
 
