@@ -242,15 +242,14 @@ Public Class Form1
         Public sr_sglist As SG_BUF
     End Structure
 
-    Public access As Integer = &HC0000000        ' default to GENERIC_READ|GENERIC_WRITE 
-    Dim IOCTL_DISK_BASE As Integer = 7
+    Public access As Integer = GENERIC_READ Or GENERIC_WRITE
+    Dim IOCTL_DISK_BASE As Integer = FILE_DEVICE_DISK
 
     ''' <summary>
     ''' Control codes are built when the form is created; for example IOCTL_DISK_GETINFO is (7
-    ''' &lt;&lt; 16) Or (1792 &lt;&lt; 2) = &amp;H71C00. FILE_ATTRIBUTE_NORMAL supplies the function
-    ''' number on this line only by its value, 128.
+    ''' &lt;&lt; 16) Or (1792 &lt;&lt; 2) = &amp;H71C00.
     ''' </summary>
-    Dim IOCTL_DISK_GET_DEVICE_PARAMETERS As Integer = CTL_CODE(IOCTL_DISK_BASE, FILE_ATTRIBUTE_NORMAL, METHOD_BUFFERED, FILE_ANY_ACCESS)
+    Dim IOCTL_DISK_GET_DEVICE_PARAMETERS As Integer = CTL_CODE(IOCTL_DISK_BASE, 128, METHOD_BUFFERED, FILE_ANY_ACCESS)
     Dim IOCTL_DISK_GET_VOLUME_PARAMETERS As Integer = CTL_CODE(IOCTL_DISK_BASE, 129, METHOD_BUFFERED, FILE_ANY_ACCESS)
     Dim IOCTL_DISK_GET_FREE_SPACE As Integer = CTL_CODE(IOCTL_DISK_BASE, 130, METHOD_BUFFERED, FILE_ANY_ACCESS)
     Dim IOCTL_DISK_DEVICE_INFO As Integer = CTL_CODE(IOCTL_DISK_BASE, 1536, METHOD_BUFFERED, FILE_ANY_ACCESS)
@@ -616,13 +615,13 @@ Public Class Form1
         If RadioButton1.Checked = True Then
             ' The MBR size is the end of the last filled slot, start plus count: a last partition
             ' at &H800 with &H3F800 sectors gives &H40000. When this differs from the IOCTL total
-            ' the user chooses, and a Yes answer (result 6) picks the MBR value.
+            ' the user chooses, and a Yes answer picks the MBR value.
             If numparts(dsk) > 0 Then MBR_Sectors = ssect(dsk, numparts(dsk) - 1) + nsect(dsk, numparts(dsk) - 1) Else MBR_Sectors = SI_TotalSectors(dsk)
             IOCTL_Sectors = SI_TotalSectors(dsk)
 
             If IOCTL_Sectors <> MBR_Sectors Then
                 dummy = MsgBox("Size from IOCTL: 0x" & Hex(IOCTL_Sectors) & " sectors" & vbCrLf & "Size from MBR:    0x" & Hex(MBR_Sectors) & " sectors" & vbCrLf & "Do you want to use MBR size?", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical, "NAND size mismatch")
-                If dummy = 6 Then
+                If dummy = MsgBoxResult.Yes Then
                     rdsectst = MBR_Sectors
                 Else
                     rdsectst = IOCTL_Sectors
