@@ -823,7 +823,7 @@ Public Class Form1
         RadioButton3.Enabled = True
         Button1.Enabled = True
         DiskSel = True
-        Label3.Text = Stores(dsk) & " (" & StoreProfile(dsk) & ")   0x" & Hex(Val(BytesPerSector(dsk))) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(Val(SI_TotalSectors(dsk))) & vbCrLf
+        Label3.Text = Stores(dsk) & " (" & StoreProfile(dsk) & ")   0x" & Hex(BytesPerSector(dsk)) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(SI_TotalSectors(dsk)) & vbCrLf
         Label3.Update()
     End Sub
 
@@ -836,7 +836,7 @@ Public Class Form1
         Dim dsk As Integer = Array.IndexOf(Stores, ListBox1.SelectedItem)
         Dim part As Integer = ListBox2.SelectedIndex
         PartSel = True
-        Label3.Text = ListBox1.SelectedItem.ToString & " (" & StoreProfile(dsk) & ")  0x" & Hex(Val(BytesPerSector(dsk))) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(Val(SI_TotalSectors(dsk))) & vbCrLf & ListBox2.SelectedItem.ToString & vbCrLf & "Starting sect: 0x" & Hex(Val(ssect(dsk, part))) & vbCrLf & "Partition Size:0x" & Hex(Val(nsect(dsk, part))) & " sectors"
+        Label3.Text = ListBox1.SelectedItem.ToString & " (" & StoreProfile(dsk) & ")  0x" & Hex(BytesPerSector(dsk)) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(SI_TotalSectors(dsk)) & vbCrLf & ListBox2.SelectedItem.ToString & vbCrLf & "Starting sect: 0x" & Hex(ssect(dsk, part)) & vbCrLf & "Partition Size:0x" & Hex(nsect(dsk, part)) & " sectors"
     End Sub
 
     ''' <summary>
@@ -852,7 +852,7 @@ Public Class Form1
             ListBox2.Visible = False
             If DiskSel Then
                 dsk = Array.IndexOf(Stores, ListBox1.SelectedItem)
-                Label3.Text = ListBox1.SelectedItem.ToString & " (" & StoreProfile(dsk) & ")  0x" & Hex(Val(BytesPerSector(dsk))) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(Val(SI_TotalSectors(dsk))) & vbCrLf
+                Label3.Text = ListBox1.SelectedItem.ToString & " (" & StoreProfile(dsk) & ")  0x" & Hex(BytesPerSector(dsk)) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(SI_TotalSectors(dsk)) & vbCrLf
             End If
 
         End If
@@ -881,7 +881,7 @@ Public Class Form1
             ListBox2.Visible = True
             part = ListBox2.SelectedIndex
             If PartSel Then
-                Label3.Text = ListBox1.SelectedItem.ToString & " (" & StoreProfile(dsk) & ")  0x" & Hex(Val(BytesPerSector(dsk))) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(Val(SI_TotalSectors(dsk))) & vbCrLf & PartName(dsk, part) & vbCrLf & "Starting sect: 0x" & Hex(Val(ssect(dsk, part))) & vbCrLf & "Partition Size:0x" & Hex(Val(nsect(dsk, part))) & " sectors"
+                Label3.Text = ListBox1.SelectedItem.ToString & " (" & StoreProfile(dsk) & ")  0x" & Hex(BytesPerSector(dsk)) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(SI_TotalSectors(dsk)) & vbCrLf & PartName(dsk, part) & vbCrLf & "Starting sect: 0x" & Hex(ssect(dsk, part)) & vbCrLf & "Partition Size:0x" & Hex(nsect(dsk, part)) & " sectors"
             End If
         End If
     End Sub
@@ -900,7 +900,7 @@ Public Class Form1
             ListBox2.Visible = False
         End If
         dsk = Array.IndexOf(Stores, ListBox1.SelectedItem)
-        Label3.Text = Stores(dsk) & " (" & StoreProfile(dsk) & ")  0x" & Hex(Val(BytesPerSector(dsk))) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(Val(SI_TotalSectors(dsk))) & vbCrLf & vbCrLf & "Hidden sectors: 0x" & Hex(Val(ssect(dsk, 0)))
+        Label3.Text = Stores(dsk) & " (" & StoreProfile(dsk) & ")  0x" & Hex(BytesPerSector(dsk)) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(SI_TotalSectors(dsk)) & vbCrLf & vbCrLf & "Hidden sectors: 0x" & Hex(ssect(dsk, 0))
     End Sub
 
 
