@@ -2,7 +2,7 @@
 ' Form1_Load finds disk device names either through HKLM\Drivers\Active or through the store
 ' manager. It then queries each disk's geometry and device type, reads sector 0, and parses the
 ' filled MBR slots into per-disk arrays. The list and radio-button handlers only read those arrays
-' to fill Label3 and ListBox2. Button1 hands control to Coredll, which picks a start sector and
+' to fill Label3 and ListBox2. Button1 hands control to Dump, which picks a start sector and
 ' count, checks free space and memory, then loops DISK_IOCTL_READ and WriteFile. obuff and PN are
 ' shared between the MBR read and ReadPart, so ReadPart must run while obuff still holds the
 ' sector just read.
@@ -293,7 +293,7 @@ Public Class Form1
     Dim numparts(4) As Integer
     Dim PartName(4, 3) As String
     ''' <summary>
-    ''' Two size estimates for a whole-disk dump, compared in Coredll: the end of the last filled
+    ''' Two size estimates for a whole-disk dump, compared in Dump: the end of the last filled
     ''' MBR partition and the total sectors reported by IOCTL_DISK_GETINFO.
     ''' </summary>
     Public MBR_Sectors As Integer
@@ -304,7 +304,7 @@ Public Class Form1
     Dim CE6 As Boolean = False
     ''' <summary>
     ''' Set once a disk or partition has been picked; PartSel is cleared when partition mode refills
-    ''' the list, and Coredll refuses a partition dump until PartSel is true.
+    ''' the list, and Dump refuses a partition dump until PartSel is true.
     ''' </summary>
     Dim DiskSel As Boolean = False
     Dim PartSel As Boolean = False
@@ -433,40 +433,40 @@ Public Class Form1
             FindCloseStore(pFinder)
         End If
 
-        Dim ap As IntPtr
-        Dim ez As IntPtr
+        Dim hDisk As IntPtr
+        Dim pInfo As IntPtr
         Dim i As Integer
         ' For each name, opens the device and reads its geometry into an unmanaged buffer of
         ' DISK_INFO size. Bytes per sector, sectors and total sectors are kept at the same index i
         ' as the name.
         For i = 0 To StoreCount - 1
-            ap = CreateFile(Stores(i), GENERIC_READ, access, IntPtr.Zero, OPEN_EXISTING, Nothing, IntPtr.Zero)
-            ez = Marshal.AllocHGlobal(Marshal.SizeOf(di))
-            y1 = DeviceIoControl(ap, IOCTL_DISK_GETINFO, IntPtr.Zero, 0, ez, 24, result, IntPtr.Zero)
+            hDisk = CreateFile(Stores(i), GENERIC_READ, access, IntPtr.Zero, OPEN_EXISTING, Nothing, IntPtr.Zero)
+            pInfo = Marshal.AllocHGlobal(Marshal.SizeOf(di))
+            y1 = DeviceIoControl(hDisk, IOCTL_DISK_GETINFO, IntPtr.Zero, 0, pInfo, 24, result, IntPtr.Zero)
             If y1 Then
             Else
                 MsgBox("IOCTL_DISK_GETINFO failed")
                 Me.Close()
             End If
-            di = Marshal.PtrToStructure(ez, GetType(DISK_INFO))
-            Marshal.FreeHGlobal(ez)
+            di = Marshal.PtrToStructure(pInfo, GetType(DISK_INFO))
+            Marshal.FreeHGlobal(pInfo)
 
             BytesPerSector(i) = di.di_bytes_per_sect
             SI_Sectors(i) = di.di_sectors
             SI_TotalSectors(i) = di.di_total_sectors
 
             SDI.cbSize = Marshal.SizeOf(SDI)
-            ez = Marshal.AllocHGlobal(SDI.cbSize)
-            Marshal.StructureToPtr(SDI, ez, False)
+            pInfo = Marshal.AllocHGlobal(SDI.cbSize)
+            Marshal.StructureToPtr(SDI, pInfo, False)
             ' SDI travels in the input buffer, and the driver's answer is read back from that same
             ' buffer, which is why no output buffer is given.
-            y1 = DeviceIoControl(ap, IOCTL_DISK_DEVICE_INFO, ez, SDI.cbSize, IntPtr.Zero, 0, result, IntPtr.Zero)
-            SDI = Marshal.PtrToStructure(ez, GetType(STORAGEDEVICEINFO))
-            Marshal.FreeHGlobal(ez)
+            y1 = DeviceIoControl(hDisk, IOCTL_DISK_DEVICE_INFO, pInfo, SDI.cbSize, IntPtr.Zero, 0, result, IntPtr.Zero)
+            SDI = Marshal.PtrToStructure(pInfo, GetType(STORAGEDEVICEINFO))
+            Marshal.FreeHGlobal(pInfo)
 
             DeviceType(i) = SDI.dwDeviceType
             StoreProfile(i) = SDI.szProfile
-            y1 = CloseHandle(ap)
+            y1 = CloseHandle(hDisk)
         Next
 
         ListBox1.BeginUpdate()
@@ -504,19 +504,19 @@ Public Class Form1
                 ' retrieve the MBR
                 '
                 Marshal.StructureToPtr(sg, pIBuff, False)
-                ap = CreateFile(Stores(i), GENERIC_READ, access, IntPtr.Zero, OPEN_EXISTING, Nothing, IntPtr.Zero)
+                hDisk = CreateFile(Stores(i), GENERIC_READ, access, IntPtr.Zero, OPEN_EXISTING, Nothing, IntPtr.Zero)
                 ' sg was copied into pIBuff first because the driver reads the request from
                 ' unmanaged memory; on success obuff holds sector 0.
-                y1 = DeviceIoControl(ap, DISK_IOCTL_READ, pIBuff, rSize, IntPtr.Zero, 0, result, IntPtr.Zero)
+                y1 = DeviceIoControl(hDisk, DISK_IOCTL_READ, pIBuff, rSize, IntPtr.Zero, 0, result, IntPtr.Zero)
                 If Not y1 Then
                     MsgBox("Cannot read MBR")
-                    y1 = CloseHandle(ap)
+                    y1 = CloseHandle(hDisk)
                     Marshal.FreeHGlobal(pIBuff)
                     objHandle.Free()
                     Me.Close()
                     Exit Sub
                 End If
-                y1 = CloseHandle(ap)
+                y1 = CloseHandle(hDisk)
                 Marshal.FreeHGlobal(pIBuff)
                 objHandle.Free()
                 '
@@ -588,10 +588,10 @@ Public Class Form1
     ''' dialog it checks free space and available memory, sizes the buffer, and copies in chunks of
     ''' wSize sectors. Each failed check after the dialog disposes the form.
     ''' </summary>
-    Private Sub Coredll()
+    Private Sub Dump()
         Dim ofilex As String
         Dim bufx(255) As Char
-        Dim dummy As Integer
+        Dim answer As Integer
         Dim rdsectst As Integer
         Dim MBRlen As Long = 0
         Dim MBRstartsector As Integer = 0
@@ -605,8 +605,8 @@ Public Class Form1
         Dim zztot As Long
         Dim root As String = ""
         Dim dname As String = ""
-        Dim ap As IntPtr
-        Dim ez As IntPtr
+        Dim hFile As IntPtr
+        Dim hDisk As IntPtr
         Dim rSize As Integer
         Dim pIBuff As IntPtr
         Dim dsk As Integer = Array.IndexOf(Stores, ListBox1.SelectedItem)
@@ -620,8 +620,8 @@ Public Class Form1
             IOCTL_Sectors = SI_TotalSectors(dsk)
 
             If IOCTL_Sectors <> MBR_Sectors Then
-                dummy = MsgBox("Size from IOCTL: 0x" & Hex(IOCTL_Sectors) & " sectors" & vbCrLf & "Size from MBR:    0x" & Hex(MBR_Sectors) & " sectors" & vbCrLf & "Do you want to use MBR size?", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical, "NAND size mismatch")
-                If dummy = MsgBoxResult.Yes Then
+                answer = MsgBox("Size from IOCTL: 0x" & Hex(IOCTL_Sectors) & " sectors" & vbCrLf & "Size from MBR:    0x" & Hex(MBR_Sectors) & " sectors" & vbCrLf & "Do you want to use MBR size?", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical, "NAND size mismatch")
+                If answer = MsgBoxResult.Yes Then
                     rdsectst = MBR_Sectors
                 Else
                     rdsectst = IOCTL_Sectors
@@ -767,8 +767,8 @@ Public Class Form1
         Try
             ' The output file is opened with no sharing and CREATE_ALWAYS, so an existing file of
             ' that name is replaced; the disk is opened for reading only.
-            ap = CreateFile(ofilex, GENERIC_READ Or GENERIC_WRITE, 0, IntPtr.Zero, CREATE_ALWAYS, FILE_ATTRIBUTE_NORMAL, IntPtr.Zero)
-            ez = CreateFile(Stores(dsk), GENERIC_READ, access, IntPtr.Zero, OPEN_EXISTING, Nothing, IntPtr.Zero)
+            hFile = CreateFile(ofilex, GENERIC_READ Or GENERIC_WRITE, 0, IntPtr.Zero, CREATE_ALWAYS, FILE_ATTRIBUTE_NORMAL, IntPtr.Zero)
+            hDisk = CreateFile(Stores(dsk), GENERIC_READ, access, IntPtr.Zero, OPEN_EXISTING, Nothing, IntPtr.Zero)
             ProgressBar1.Minimum = 0
             ProgressBar1.Maximum = rdsectst - 1         ' reset this
             ProgressBar1.Visible = True
@@ -780,16 +780,16 @@ Public Class Form1
             For pCounter = 0 To (rdsectst - 1) Step wSize
                 sg.sr_start = pCounter + MBRstartsector
                 Marshal.StructureToPtr(sg, pIBuff, False)
-                y1 = DeviceIoControl(ez, DISK_IOCTL_READ, pIBuff, rSize, IntPtr.Zero, 0, result, IntPtr.Zero)
+                y1 = DeviceIoControl(hDisk, DISK_IOCTL_READ, pIBuff, rSize, IntPtr.Zero, 0, result, IntPtr.Zero)
                 If Not y1 Then Throw New IO.IOException("DISK_IOCTL_READ failed")
-                y1 = WriteFile(ap, pOBuff, mylen, result, IntPtr.Zero)
+                y1 = WriteFile(hFile, pOBuff, mylen, result, IntPtr.Zero)
                 If Not y1 Or result <> mylen Then Throw New IO.IOException("WriteFile failed")
                 ProgressBar1.Value = pCounter
             Next
             Marshal.FreeHGlobal(pIBuff)
             objHandle.Free()
-            y1 = CloseHandle(ez)
-            y1 = CloseHandle(ap)
+            y1 = CloseHandle(hDisk)
+            y1 = CloseHandle(hFile)
 
             ' After a completed loop, the form is closed, so each run of the program makes a
             ' single dump.
@@ -806,10 +806,10 @@ Public Class Form1
 
     ''' <summary>
     ''' The only path that starts a dump; the checked radio button and the two list selections
-    ''' decide what Coredll copies.
+    ''' decide what Dump copies.
     ''' </summary>
     Private Sub Button1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Coredll()
+        Dump()
     End Sub
 
     ''' <summary>
@@ -830,7 +830,7 @@ Public Class Form1
 
     ''' <summary>
     ''' Adds the picked partition's start sector and size to the disk details; PartSel becomes true
-    ''' here, and Coredll checks it before a partition dump.
+    ''' here, and Dump checks it before a partition dump.
     ''' </summary>
     Private Sub ListBox2_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListBox2.SelectedIndexChanged
         Dim dsk As Integer = Array.IndexOf(Stores, ListBox1.SelectedItem)
