@@ -864,7 +864,6 @@ Public Class Form1
     ''' </summary>
     Private Sub RadioButton2_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RadioButton2.CheckedChanged
         Dim dsk As Integer
-        Dim part As Integer
         Dim i As Integer
         If RadioButton2.Checked = True Then
             Label2.Visible = True
@@ -879,10 +878,6 @@ Public Class Form1
             Next
             ListBox2.EndUpdate()
             ListBox2.Visible = True
-            part = ListBox2.SelectedIndex
-            If PartSel Then
-                Label3.Text = ListBox1.SelectedItem.ToString & " (" & StoreProfile(dsk) & ")  0x" & Hex(BytesPerSector(dsk)) & " Bytes/Sector" & vbCrLf & "Total Sectors: 0x" & Hex(SI_TotalSectors(dsk)) & vbCrLf & PartName(dsk, part) & vbCrLf & "Starting sect: 0x" & Hex(ssect(dsk, part)) & vbCrLf & "Partition Size:0x" & Hex(nsect(dsk, part)) & " sectors"
-            End If
         End If
     End Sub
 
